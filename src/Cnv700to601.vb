@@ -627,8 +627,12 @@ Public Class Cnv700to601
         ' Returns the value assigned to Convert, which is 0 when blnFullConversion is False.
         Exit Function
 
-' Every failure before the full conversion ends here and returns 1.
+' Every failure before the full conversion ends here and returns 1. The job connection is closed
+' too when it was created.
 ExitConvert:
+        If Not mclsMdb Is Nothing Then
+            mclsMdb.CloseConnection()
+        End If
         Call EcDataObj.EcObjClose(mconAsson)
 
         Return 1
@@ -745,7 +749,7 @@ ErrorHandler:
         Dim sb As New Text.StringBuilder(256)
 
         Dim lEcCadPrj As EcCadEngineLib.EcCadProject = New EcCadEngineLib.EcCadProject()
-        Dim lfrm As System.Windows.Forms.Form
+        Dim lfrm As System.Windows.Forms.Form = Nothing
         Dim llstPiani As List(Of EcCadEngineLib.EcCadEngine.ecIgDatiPiano611)
 
         Try
@@ -976,13 +980,16 @@ ErrorHandler:
 
         End Try
 
-        ' The structure lists are cleared and the CAD engine terminated after both success and
-        ' failure.
+        ' The structure lists are cleared, the CAD engine terminated and the form that lent its
+        ' window handle disposed after both success and failure.
         lEcCadPrj.ThermStructures.Clear()
         lEcCadPrj.ShadowsStructures.Clear()
         lEcCadPrj = Nothing
 
         Call EcCadEngineLib.EcCadEngine.ecTerminateCAD()
+        If Not lfrm Is Nothing Then
+            lfrm.Dispose()
+        End If
         Return 0
 
     End Function
