@@ -1,5 +1,6 @@
 ''' <summary>
-''' The tables of the 6.01 job (J1, J2), the cavity code rule, and the runs that stop with 1 (J5).
+''' The tables of the 6.01 job, with and without floor plans, the cavity code rule, and the runs that
+''' stop with 1.
 ''' </summary>
 Public Class ConversionTests
 

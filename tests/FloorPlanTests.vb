@@ -1,5 +1,5 @@
 ''' <summary>
-''' The floor plans of a full conversion: from the IG database (J3) and from the CAD drawing (J4).
+''' The floor plans of a full conversion: from the IG database and from the CAD drawing.
 ''' </summary>
 Public Class FloorPlanTests
 
