@@ -111,40 +111,40 @@ Public Class Cnv700to601
             If EcDataObj.EcDatabase(mconAsson, _
                     EcSystem.AddSlash(vstrDestPath) & "Asson.dat", "", "", mstrMsg) = Valvano.EcDataObj.eDataErr.ErrOpen Then
                 ' Apre database e visualizza messaggio in caso di errore se restituito
-                mobjMsg.Message("Errore in apertura lavoro v7." & Chr(13) & mstrMsg, "x", "")
+                mobjMsg.Message("Errore in apertura lavoro v7." & vbCr & mstrMsg, "x", "")
                 GoTo ExitConvert
             End If
 
             ' A failure to initialize the climate library stops the run before the project is
             ' loaded.
             If Not ECClima.ItalyLib.Initialize() Then
-                mobjMsg.Message("Errore in apertura dati climatici." & Chr(13) & ECClima.ItalyLib.GetLastError().Message, "x", "")
+                mobjMsg.Message("Errore in apertura dati climatici." & vbCr & ECClima.ItalyLib.GetLastError().Message, "x", "")
                 GoTo ExitConvert
             End If
 
             mclsMdb = New ECT1Engine.oledbProgetto()
 
             If Not mclsMdb.OpenConnection(vstrSourcePath) Then
-                mobjMsg.Message("Errore in apertura lavoro v8." & Chr(13) & mclsMdb.GetLastError().Message, "x", "")
+                mobjMsg.Message("Errore in apertura lavoro v8." & vbCr & mclsMdb.GetLastError().Message, "x", "")
                 GoTo ExitConvert
             End If
 
             ' Load fills mobjProgetto. The power and energy calculations below work on this loaded
             ' project.
             If Not mclsMdb.Load(mobjProgetto) Then
-                mobjMsg.Message("Errore in caricamento lavoro." & Chr(13) & mclsMdb.GetLastError().Message, "x", "")
+                mobjMsg.Message("Errore in caricamento lavoro." & vbCr & mclsMdb.GetLastError().Message, "x", "")
                 GoTo ExitConvert
             End If
 
             'Calcolo dell'invernale
             If Not mobjProgetto.CalcPowerWin.Compute(mobjProgetto, mstrMsg) Then
-                mobjMsg.Message("Errore in calcolo potenze lavoro." & Chr(13) & mstrMsg, "x", "")
+                mobjMsg.Message("Errore in calcolo potenze lavoro." & vbCr & mstrMsg, "x", "")
                 GoTo ExitConvert
             End If
 
             'Calcolo dell'energia
             If Not mobjProgetto.CalcEnergyWin.Compute(mobjProgetto, mstrMsg) Then
-                mobjMsg.Message("Errore in calcolo energia lavoro." & Chr(13) & mstrMsg, "x", "")
+                mobjMsg.Message("Errore in calcolo energia lavoro." & vbCr & mstrMsg, "x", "")
                 GoTo ExitConvert
             End If
 
@@ -1094,7 +1094,7 @@ ErrorHandler:
                 objStructOp = Nothing
                 ' The second structure reuses the same key, number and description as the main
                 ' one.
-                If tipoElemFinst <> 0 Then
+                If tipoElemFinst <> EcCadEngineLib.EcCadEngine.ecTermStructKind611.Undefined Then
                     objStructFinst = New EcCadEngineLib.EcCadEngine.ecStrOp(lTerm.Key, tipoElemFinst, tipoTrasm, CType(lTerm.Numero, UInteger), lTerm.Descrizione, recColor, CDbl(lTerm.Ue), (DirectCast(lTerm, ECT1Engine.StrutturaOpaca)).Spessore / 1000)
 
                     Dim objStructOpFinst = CType(objStructFinst, EcCadEngineLib.EcCadEngine.ecStrOp)
