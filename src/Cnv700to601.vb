@@ -367,21 +367,19 @@ Public Class Cnv700to601
 
                     'Registrazioni tabella "StrStrati"
                     Dim lStrato As Valvano.Stratigrafia.Strato
-                    Dim lStratoWin As Valvano.Stratigrafia.Strato
                     ' Writes one StrStrati row per layer, in the order given by Stratigrafia.
                     For Each lStrato In lSt.Stratigrafia()
-                        lStratoWin = lStrato
                         Dim lstrIMGPath As String = ""
                         ' A missing image path is stored as an empty string.
-                        If Not lStratoWin.Materiale.IMGPath Is Nothing Then
-                            lstrIMGPath = lStratoWin.Materiale.IMGPath
+                        If Not lStrato.Materiale.IMGPath Is Nothing Then
+                            lstrIMGPath = lStrato.Materiale.IMGPath
                         End If
-                        Dim lstrCodMat As String = lStratoWin.Materiale.Codice
+                        Dim lstrCodMat As String = lStrato.Materiale.Codice
                         ' Only cavity layers have their material code mapped back to the older
                         ' codes. Cassonetto is always passed as the element kind because only
                         ' Cassonetto structures reach this loop. With that kind, "E12" becomes
                         ' "e5".
-                        If lStratoWin.Materiale.TipoIntercapedine <> Valvano.Stratigrafia.CalcoliStratigrafia.eTipoInterc.Nessuna Then
+                        If lStrato.Materiale.TipoIntercapedine <> Valvano.Stratigrafia.CalcoliStratigrafia.eTipoInterc.Nessuna Then
                             lstrCodMat = GetOldCodStratoFromNewOne(lstrCodMat, Valvano.Stratigrafia.CalcoliStratigrafia.eTipoElem.Cassonetto)
                         End If
 
@@ -389,30 +387,27 @@ Public Class Cnv700to601
                         ' The values follow this list.
                         mstrMsg = EcDataObj.EcSqlExec(mconAsson, "INSERT INTO [StrStrati] (Codice, Strato, Spessore, CodMateriale, Descr, Conduttivita, Maggiorazione, Permeanza50, Permeanza95, CapacitaTerm, MassaVol, MassaSup, Resistenza, Trasmittanza, SpessoreStd, Disegno, PathFileIMG, CodPannello, PassoMin, PassoMax, PassoStep) VALUES (" & _
                         EcDataObj.SqlFormatField(lelTermico.Key, VariantType.Long) & "," & _
-                        EcDataObj.SqlFormatField(lStratoWin.NumStrato, VariantType.Short) & "," & _
-                        EcDataObj.SqlFormatField(lStratoWin.Spessore, VariantType.Single) & "," & _
+                        EcDataObj.SqlFormatField(lStrato.NumStrato, VariantType.Short) & "," & _
+                        EcDataObj.SqlFormatField(lStrato.Spessore, VariantType.Single) & "," & _
                         EcDataObj.SqlFormatField(lstrCodMat, VariantType.String) & "," & _
-                        EcDataObj.SqlFormatField(lStratoWin.Materiale.Descrizione, VariantType.String) & "," & _
-                        EcDataObj.SqlFormatField(lStratoWin.Materiale.Conduttivita, VariantType.Single) & "," & _
-                        EcDataObj.SqlFormatField(lStratoWin.Materiale.PercMaggCond, VariantType.Integer) & "," & _
-                        EcDataObj.SqlFormatField(lStratoWin.Materiale.Perm50, VariantType.Single) & "," & _
-                        EcDataObj.SqlFormatField(lStratoWin.Materiale.Perm95, VariantType.Single) & "," & _
-                        EcDataObj.SqlFormatField(lStratoWin.Materiale.CapacitaTermica, VariantType.Single) & "," & _
-                        EcDataObj.SqlFormatField(lStratoWin.Materiale.MassaVol, VariantType.Single) & "," & _
-                        EcDataObj.SqlFormatField(lStratoWin.Materiale.MassaSuperficiale, VariantType.Single) & "," & _
-                        EcDataObj.SqlFormatField(lStratoWin.Materiale.Resistenza, VariantType.Single) & "," & _
-                        EcDataObj.SqlFormatField(lStratoWin.Materiale.Trasmittanza, VariantType.Single) & "," & _
-                        EcDataObj.SqlFormatField(lStratoWin.Materiale.Spessore, VariantType.Single) & "," & _
-                        EcDataObj.SqlFormatField(lStratoWin.Materiale.CodDisegno, VariantType.String) & "," & _
+                        EcDataObj.SqlFormatField(lStrato.Materiale.Descrizione, VariantType.String) & "," & _
+                        EcDataObj.SqlFormatField(lStrato.Materiale.Conduttivita, VariantType.Single) & "," & _
+                        EcDataObj.SqlFormatField(lStrato.Materiale.PercMaggCond, VariantType.Integer) & "," & _
+                        EcDataObj.SqlFormatField(lStrato.Materiale.Perm50, VariantType.Single) & "," & _
+                        EcDataObj.SqlFormatField(lStrato.Materiale.Perm95, VariantType.Single) & "," & _
+                        EcDataObj.SqlFormatField(lStrato.Materiale.CapacitaTermica, VariantType.Single) & "," & _
+                        EcDataObj.SqlFormatField(lStrato.Materiale.MassaVol, VariantType.Single) & "," & _
+                        EcDataObj.SqlFormatField(lStrato.Materiale.MassaSuperficiale, VariantType.Single) & "," & _
+                        EcDataObj.SqlFormatField(lStrato.Materiale.Resistenza, VariantType.Single) & "," & _
+                        EcDataObj.SqlFormatField(lStrato.Materiale.Trasmittanza, VariantType.Single) & "," & _
+                        EcDataObj.SqlFormatField(lStrato.Materiale.Spessore, VariantType.Single) & "," & _
+                        EcDataObj.SqlFormatField(lStrato.Materiale.CodDisegno, VariantType.String) & "," & _
                         EcDataObj.SqlFormatField(lstrIMGPath, VariantType.String) & "," & _
-                        EcDataObj.SqlFormatField(lStratoWin.Materiale.CodPannello, VariantType.String) & "," & _
-                        EcDataObj.SqlFormatField(lStratoWin.Materiale.PassoMin, VariantType.Integer) & "," & _
-                        EcDataObj.SqlFormatField(lStratoWin.Materiale.PassoMax, VariantType.Integer) & "," & _
-                        EcDataObj.SqlFormatField(lStratoWin.Materiale.PassoStep, VariantType.Integer) & _
+                        EcDataObj.SqlFormatField(lStrato.Materiale.CodPannello, VariantType.String) & "," & _
+                        EcDataObj.SqlFormatField(lStrato.Materiale.PassoMin, VariantType.Integer) & "," & _
+                        EcDataObj.SqlFormatField(lStrato.Materiale.PassoMax, VariantType.Integer) & "," & _
+                        EcDataObj.SqlFormatField(lStrato.Materiale.PassoStep, VariantType.Integer) & _
                         ")")
-
-                        ' rimuove i riferimenti a lStratoWin '
-                        lStratoWin = Nothing
 
                         mobjMsg.Message(mstrMsg)
                     Next
@@ -520,7 +515,7 @@ Public Class Cnv700to601
                             mobjProgetto.CalcPowerWin.Rooms.GetItem("KeyLoc", lLocale.Key)
                 ' Nothing means there is no winter power result for this room. The row then holds
                 ' only the design interior temperature, with every load set to zero.
-                If mobjProgetto.CalcPowerWin.Rooms.GetItem("KeyLoc", lLocale.Key) Is Nothing Then
+                If lCalcInvLocRes Is Nothing Then
                     mstrMsg = EcDataObj.EcSqlExec(mconAsson, _
                         "INSERT INTO Locali_Inv " & _
                         "(ID_Locale,Temp_Int,Qa,Qt,Qu,Qgr,Qv,Qz,Qn) " & _
@@ -853,7 +848,7 @@ ErrorHandler:
                             ' the CAD room's RoomGroupNumber. If none matches, no calculation rows
                             ' are written for this CAD room and addGroup stays unchanged.
                             Dim objSelRoom As ECT1Engine.LocaleClimatizzato = _
-                                Linq.Enumerable.FirstOrDefault(Linq.Enumerable.Select(Linq.Enumerable.Where(mlstLocaliClimatizzati, Function(objRoom As ECT1Engine.LocaleClimatizzato) (objRoom.NumeroZona = objLoc.ZoneNumber AndAlso objRoom.Numero = objLoc.RoomGroupNumber)), Function(objRoom As ECT1Engine.LocaleClimatizzato) objRoom))
+                                Linq.Enumerable.FirstOrDefault(mlstLocaliClimatizzati, Function(objRoom As ECT1Engine.LocaleClimatizzato) objRoom.NumeroZona = objLoc.ZoneNumber AndAlso objRoom.Numero = objLoc.RoomGroupNumber)
                             If Not objSelRoom Is Nothing Then
 
                                 addGroup = True
@@ -922,7 +917,7 @@ ErrorHandler:
                                         ' results. A month without it writes no row for the group
                                         ' room.
                                         Dim lCalcEstLocRes As ECT1Engine.Potenza_estiva.CLocaleRis _
-                                            = Linq.Enumerable.FirstOrDefault(Linq.Enumerable.Select(Linq.Enumerable.Where(lCalcEstMesi.LocaliEdificio, Function(objRoom As ECT1Engine.Potenza_estiva.CLocaleRis) (objRoom.KeyLocale = objSelRoom.Key)), Function(objRoom As ECT1Engine.Potenza_estiva.CLocaleRis) objRoom))
+                                            = Linq.Enumerable.FirstOrDefault(lCalcEstMesi.LocaliEdificio, Function(objRoom As ECT1Engine.Potenza_estiva.CLocaleRis) objRoom.KeyLocale = objSelRoom.Key)
                                         If Not lCalcEstLocRes Is Nothing Then
 
                                             ' The month and the hour of maximum load are copied
@@ -1007,8 +1002,6 @@ ErrorHandler:
 
         vEcCadPrj.ThermStructures.Clear()
 
-        Dim lutsConv As Integer = 0
-
         For Each lTerm As ECT1Engine.ElementoTermico In vobjProgetto.ElementiTermici
 
             tipoTrasm = EcCadEngineLib.EcCadEngine.ecTermStructDirection611.UndefinedWall
@@ -1041,8 +1034,6 @@ ErrorHandler:
             End Select
 
             Dim recColor As System.Drawing.Color = System.Drawing.Color.White
-
-            lutsConv += 1
 
             Dim tipoElem As Byte = EcCadEngineLib.EcCadEngine.ecTermStructKind611.Undefined
             Dim tipoElemFinst As Byte = EcCadEngineLib.EcCadEngine.ecTermStructKind611.Undefined
