@@ -430,14 +430,14 @@ Public Class Cnv700to601
                 mobjMsg.Message(mstrMsg)
 
                 ' The monthly energy results of this zone, looked up by the zone key.
-                Dim lLstCalcEstResMesi As Valvano.EcBindingList(Of ECT1Engine.Energia_invernale_estiva.CalcEnergy.DtEnergyZoneResMese) = mobjProgetto.CalcEnergyWin.Results.GetItem("KeyZona", lZona.Key).Results
+                Dim lLstCalcEnergyResMesi As Valvano.EcBindingList(Of ECT1Engine.Energia_invernale_estiva.CalcEnergy.DtEnergyZoneResMese) = mobjProgetto.CalcEnergyWin.Results.GetItem("KeyZona", lZona.Key).Results
                 Dim lMese As ECClima.eMesi
                 Dim lResMese As ECT1Engine.Energia_invernale_estiva.CalcEnergy.DtEnergyZoneResMese
                 ' Always writes twelve rows per zone. A month with no energy result gets zero days
                 ' and zero Qh. For example, a zone with results from October to April still gets
                 ' rows for May to September, all zero.
                 For lMese = ECClima.eMesi.Gennaio To ECClima.eMesi.Dicembre
-                    lResMese = lLstCalcEstResMesi.GetItem("Mese", lMese)
+                    lResMese = lLstCalcEnergyResMesi.GetItem("Mese", lMese)
                     If lResMese Is Nothing Then
                         mstrMsg = EcDataObj.EcSqlExec(mconAsson, _
                             "INSERT INTO Ris_Zone_CCR " & _
@@ -463,7 +463,7 @@ Public Class Cnv700to601
 
                 Next
 
-                lLstCalcEstResMesi = Nothing
+                lLstCalcEnergyResMesi = Nothing
 
 
             Next
